@@ -291,9 +291,9 @@ Imports ATVDataServer
                 tempDocument.FileRefresh()
             End If
         Else
-            mErrorCode = ErrorCodeEnum.jaldevikErrFileNotOpened
             tempDocument = Nothing
             If Not OpenFile Then
+                mErrorCode = ErrorCodeEnum.jaldevikErrFileNotOpened
                 GoTo ExitHere
             End If
         End If
