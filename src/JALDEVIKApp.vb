@@ -268,8 +268,11 @@ Imports ATVDataServer
                 lstReleasingDocument.Add(ReleasingDoc)
             End If
         Next
+        ' A closed document has no service and so no file name; it is removed by its place.
         For Each ReleasingDoc In lstReleasingDocument
-            gDocuments.Remove(ReleasingDoc.FileName)
+            For nIndex As Integer = gDocuments.Count To 1 Step -1
+                If gDocuments.Item(nIndex) Is ReleasingDoc Then gDocuments.Remove(nIndex)
+            Next
         Next
 
         ' The file name is the collection key, and Collection keys ignore case.

@@ -4,7 +4,6 @@
 ' every application. The calculation engine is not rebuilt: Run only checks the input.
 Option Strict Off
 Option Explicit On
-Imports System.Collections.Generic
 Imports System.IO
 
 Namespace ATVInterfacesVB

@@ -2,7 +2,6 @@
 ' the host's actions through its methods, and it raises the events that a Document handles.
 Option Strict Off
 Option Explicit On
-Imports System.Collections.Generic
 
 Namespace AspenTech.AspenPlus.Happ
 

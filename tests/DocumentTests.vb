@@ -121,8 +121,12 @@ Public Class DocumentTests
         Assert.Equal("", service.Filename)
         Assert.Equal(count, Api.Documents.Count)
 
-        Api.RemoveDocument(fileName)
-        Assert.Equal(count - 1, Api.Documents.Count)
+        ' Registering another file drops the closed document.
+        Dim other As String = TempFile("other.dat")
+        Assert.True(Api.FileOpen(other))
         Assert.Null(Api.GetDocument(fileName, False))
+        Assert.Equal(count, Api.Documents.Count)
+        Api.RemoveDocument(other)
+        Assert.Equal(count - 1, Api.Documents.Count)
     End Sub
 End Class
