@@ -25,10 +25,11 @@ Public MustInherit Class ApiTest
         Return fileName
     End Function
 
-    ''' <summary>Changes a file on disk as another program would, with a write time of its own.</summary>
+    ''' <summary>Changes a file on disk as another program would, always with a later write time.</summary>
     Protected Shared Sub ChangeOnDisk(ByVal fileName As String, ByVal ParamArray lines() As String)
+        Dim written As Date = File.GetLastWriteTime(fileName)
         File.WriteAllLines(fileName, lines)
-        File.SetLastWriteTime(fileName, File.GetLastWriteTime(fileName).AddMinutes(5))
+        File.SetLastWriteTime(fileName, written.AddMinutes(1))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -24,7 +24,7 @@ Public Class DocumentTests
     <Fact>
     Public Sub OpenReportsUnknownAndForeignFiles()
         Assert.Null(Api.GetDocument(TempFile("unknown.dat"), False))
-        Assert.Equal(1002, Api.ErrorCode)
+        Assert.Equal(ErrorCodeEnum.jaldevikErrFileNotOpened, Api.ErrorCode)
 
         Dim foreign As String = TempFile("foreign.txt")
         File.WriteAllText(foreign, "not a data file")
@@ -45,9 +45,9 @@ Public Class DocumentTests
         Assert.Same(created, applications(1))
 
         Assert.Null(Api.GetAppObject(fileName, "ACOL"))
-        Assert.Equal(1001, Api.ErrorCode)
+        Assert.Equal(ErrorCodeEnum.jaldevikErrNoSuchAppObject, Api.ErrorCode)
         Assert.Null(Api.CreateAppObject(fileName, ""))
-        Assert.Equal(1006, Api.ErrorCode)
+        Assert.Equal(ErrorCodeEnum.jaldevikErrCreateAppObj, Api.ErrorCode)
     End Sub
 
     <Fact>
@@ -60,13 +60,13 @@ Public Class DocumentTests
 
         Dim incomplete As String = TempFile("incomplete.dat")
         Api.CreateAppObject(incomplete, "ACOL")
-        Assert.Equal(1007, Api.Run())
+        Assert.Equal(ErrorCodeEnum.jaldevikErrCalculationAbort, Api.Run())
         Assert.Contains("during " & incomplete, Api.ErrorDescription)
         Assert.DoesNotContain(complete, Api.ErrorDescription)
 
         Dim foreign As String = TempFile("foreign.txt")
         File.WriteAllText(foreign, "not a data file")
-        Assert.Equal(1003, Api.Run("EHT", foreign))
+        Assert.Equal(ErrorCodeEnum.jaldevikErrNoSuchDocument, Api.Run("EHT", foreign))
     End Sub
 
     <Fact>
@@ -99,7 +99,7 @@ Public Class DocumentTests
 
         ChangeOnDisk(fileName, "not a data file")
         Assert.False(Api.FileRefresh())
-        Assert.Equal(1005, Api.ErrorCode)
+        Assert.Equal(ErrorCodeEnum.jaldevikErrFileReloadingError, Api.ErrorCode)
     End Sub
 
     <Fact>
