@@ -18,20 +18,18 @@ Module Program
         Dim api As Object = CreateObject("JALNERO.JALDEVIKApp.38.0")
         Console.WriteLine("Version: " & api.GetVersion())
         Dim app As Object = api.CreateAppObject(fileName, appName)
-        If app Is Nothing Then Return Failed(api)
+        If app Is Nothing Then PrintError(api) : Return 1
         app.Scalars("InletTemperature") = "80"
-        If api.Run(appName, fileName) <> 0 Then Return Failed(api)
+        If api.Run(appName, fileName) <> 0 Then PrintError(api) : Return 1
         api.FileSave()
-        Console.WriteLine("ErrorCode: " & api.ErrorCode)
-        Console.WriteLine("ErrorDescription: " & api.ErrorDescription)
+        PrintError(api)
         Console.WriteLine("IsSaved: " & api.IsSaved())
         Return 0
     End Function
 
-    Private Function Failed(ByVal api As Object) As Integer
+    Private Sub PrintError(ByVal api As Object)
         Console.WriteLine("ErrorCode: " & api.ErrorCode)
         Console.WriteLine("ErrorDescription: " & api.ErrorDescription)
-        Return 1
-    End Function
+    End Sub
 
 End Module
