@@ -87,7 +87,7 @@ Imports AspenTech.AspenPlus.Happ
 
     Public ReadOnly Property IsSaved() As Boolean
         Get
-            Return Not mService.IsDirty
+            Return mService Is Nothing OrElse Not mService.IsDirty
         End Get
     End Property
 
@@ -137,8 +137,9 @@ Imports AspenTech.AspenPlus.Happ
         End If
 
         ' Without a name, runs every app except UTILITIES and returns the last non-zero code, or 0
-        ' if all return 0.
+        ' if all return 0. A closed document has nothing to run.
         Run = 0
+        If IsNothing(mService) = True Then Exit Function
 
         For Each app In mService.Apps.Values
 
@@ -177,7 +178,7 @@ Imports AspenTech.AspenPlus.Happ
             ' default units only if it is still not present.
             If Len(Dir(mService.Filename)) > 0 Then
 
-                mService.LoadApp(AppName, mService.Language)
+                mService.LoadApp(mService.Filename, mService.Language)
 
 
                 'check for existing app

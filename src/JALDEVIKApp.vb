@@ -76,7 +76,7 @@ Imports ATVDataServer
                 nRunCode = tempDocument.Run(AppName)
                 If nRunCode <> ErrorCodeEnum.jaldevikErrNoError Then
                     mErrorCode = ErrorCodeEnum.jaldevikErrCalculationAbort
-                    mErrorDes = vbCrLf & mErrorDes & "Error code = " & nRunCode & " during " & tempDocument.FileName & "  " & AppName & " run."
+                    mErrorDes = mErrorDes & vbCrLf & "Error code = " & nRunCode & " during " & tempDocument.FileName & "  " & AppName & " run."
                 End If
             Next tempDocument
             Run = mErrorCode
@@ -154,6 +154,7 @@ Imports ATVDataServer
         Dim sBlockName As String
         sKey = EDRfile
         appObject = CreateAppObject(sKey, AppName)
+        If appObject Is Nothing Then Exit Function
 
         'Create ATVList object just for CreateAppObjectForConsole()
         dlArgs = appObject.ATVService.CreateDynaList("dynalistHysysArgs")
@@ -491,15 +492,16 @@ ExitHere:
     Public Sub ReleaseObjects()
         Dim tempDocument As Document
         Dim tempApp As ATVApp
-        ' Engines are shut down, but documents and application objects stay registered. Every
-        ' document here must have a Service.
+        ' Engines are shut down, but documents and application objects stay registered. A closed
+        ' document has no Service and is skipped.
         For Each tempDocument In gDocuments
-
-            For Each tempApp In tempDocument.Service.Apps.Values()
-                If Not tempApp.Engine Is Nothing Then
-                    tempApp.Engine.Shutdown()
-                End If
-            Next tempApp
+            If Not tempDocument.Service Is Nothing Then
+                For Each tempApp In tempDocument.Service.Apps.Values()
+                    If Not tempApp.Engine Is Nothing Then
+                        tempApp.Engine.Shutdown()
+                    End If
+                Next tempApp
+            End If
         Next tempDocument
     End Sub
 
@@ -515,7 +517,7 @@ ExitHere:
         Dim sharedProblemName As String
         ' The document must already be registered; it is neither created nor refreshed here.
         FileObj = GetDocument(FileName, False)
-        If Not FileObj.Service.psfFileGen Is Nothing Then
+        If Not FileObj Is Nothing AndAlso Not FileObj.Service.psfFileGen Is Nothing Then
             ' The definition is read before the refresh so the imported file's data does not
             ' replace it.
             sharedProblemDefn = FileObj.Service.psfFileGen.temppsffile
@@ -546,6 +548,7 @@ ExitHere:
     Function FileExport(ByVal FileName As String, ByVal FileNameToExport As String) As Boolean
         Dim FileToSave As Document
         FileToSave = GetDocument(FileName)
+        If FileToSave Is Nothing Then Exit Function
         FileExport = FileToSave.Service.SaveApp(FileNameToExport)
         ' Restores the document's own name after saving under the export name.
         FileToSave.Service.FileName = FileName

@@ -28,8 +28,8 @@ Module modJALNERO
 #Region "Public Methods"
 
     ''' <summary>
-    ''' Returns 0 when writable, 70 on FileLoadException, and 1 on any other error. A blank name
-    ''' returns 0 without any check.
+    ''' Returns 0 when writable, 70 when the file is locked (an I/O error on an existing file, or a
+    ''' FileLoadException), and 1 on any other error. A blank name returns 0 without any check.
     ''' </summary>
     Public Function ValidateFile(ByRef sFileName As String) As Short
         Dim iFile As Short
@@ -71,7 +71,7 @@ Module modJALNERO
                 FileOpen(iFile, sFileName, OpenMode.Append)
             Catch clsError
 
-                If TypeOf clsError Is System.IO.FileLoadException Then
+                If TypeOf clsError Is System.IO.IOException Then
                     ValidateFile = 70
                     sError = clsError.Message
 

@@ -48,6 +48,12 @@ Public Class DocumentTests
         Assert.Equal(ErrorCodeEnum.jaldevikErrNoSuchAppObject, Api.ErrorCode)
         Assert.Null(Api.CreateAppObject(fileName, ""))
         Assert.Equal(ErrorCodeEnum.jaldevikErrCreateAppObj, Api.ErrorCode)
+
+        ' An application that another program saved to the document's file is loaded from it.
+        Dim later As String = TempFile("later.dat")
+        Api.FileOpen(later)
+        File.WriteAllLines(later, {"ATVDATA 1", "[EHT]", "Duty=150"})
+        Assert.Equal("150", Api.GetDocument(later, False).CreateApp("EHT").Scalars("Duty"))
     End Sub
 
     <Fact>
@@ -120,6 +126,9 @@ Public Class DocumentTests
         Assert.Equal(0, service.Apps.Count)
         Assert.Equal("", service.Filename)
         Assert.Equal(count, Api.Documents.Count)
+        Api.ReleaseObjects()
+        Assert.True(Api.IsSaved())
+        Assert.Equal(0, Api.Run())
 
         ' Registering another file drops the closed document.
         Dim other As String = TempFile("other.dat")

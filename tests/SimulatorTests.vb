@@ -20,6 +20,8 @@ Public Class SimulatorTests
         Assert.True(Api.ResetDataExtract(fileName, "EHT"))
         Assert.False(app.IsComplete)
         Assert.False(Api.ResetDataExtract(fileName, "ACOL"))
+        Assert.Null(Api.CreateAppObjectForConsole(fileName, "Block", "", 1, mNode))
+        Assert.Equal(ErrorCodeEnum.jaldevikErrCreateAppObj, Api.ErrorCode)
     End Sub
 
     <Fact>
@@ -39,6 +41,13 @@ Public Class SimulatorTests
 
         Assert.Equal("Block[HX01]", Api.GetAppObject(exported, "EHT").Scalars("Context"))
         Assert.False(Api.FileImport(exported, "EHT", other))
+        Assert.False(Api.FileImport(TempFile("unknown.dat"), "EHT", other))
+        Assert.Equal(ErrorCodeEnum.jaldevikErrFileNotOpened, Api.ErrorCode)
+
+        Dim foreign As String = TempFile("foreign.txt")
+        File.WriteAllText(foreign, "not a data file")
+        Assert.False(Api.FileExport(foreign, exported))
+        Assert.Equal(2002, Api.ErrorCode)
     End Sub
 
     <Fact>
