@@ -115,7 +115,7 @@ Imports AspenTech.AspenPlus.Happ
         ' mHApp, so no host events are handled.
         If sObjName = "IHNode" Then
             mService.StartUpMode = 3
-            CType(mService.CreateDynaList("dynalistHysysArgs"), ATVDataServer.ATVList).Add("3", 1, "ConsoleMode")
+            mService.CreateDynaList("dynalistHysysArgs").Add("3", 1, "ConsoleMode")
             mService.ForeignApp = objApp.Elements("Input")
             mHApp = objApp.Application
         Else
@@ -522,7 +522,7 @@ Imports AspenTech.AspenPlus.Happ
 
     Private Sub mHApp_OnCalculationStopped() Handles mHApp.OnCalculationStopped
         ' Force update of jaldevik spreadsheets
-        CType(Me, Document).FileRefresh()
+        FileRefresh()
     End Sub
 
 #End Region

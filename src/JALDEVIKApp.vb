@@ -529,7 +529,7 @@ ExitHere:
             FileObj.Service.FileName = sharedProblemName
             Call FileObj.Service.SaveApp(sharedProblemName)
             If FileImport = True Then
-                appObject = CType(FileObj.GetApp(AppName), ATVApp)
+                appObject = FileObj.GetApp(AppName)
                 'Check to see the app object and sharedProblemDefn exist
                 If Not (appObject Is Nothing) Then
                     If Len(sharedProblemDefn) > 0 Then
