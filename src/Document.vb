@@ -129,7 +129,7 @@ Imports AspenTech.AspenPlus.Happ
         ' A named run may target UTILITIES. Returns 1001 when no app has that name.
         If AppName <> "" Then
             app = GetApp(AppName)
-            If app Is Nothing = True Then
+            If app Is Nothing Then
                 Return 1001
             End If
 
@@ -333,10 +333,9 @@ Imports AspenTech.AspenPlus.Happ
         If bForced Or mService.IsDirty Then
             SaveFile = mService.SaveApp(sFile, 1)
             If SaveFile Then
-                Dim tmpFileInfo As System.IO.FileInfo = My.Computer.FileSystem.GetFileInfo(sFile)
                 ' Record the time of our own write so FileRefresh does not treat this save as an
                 ' outside change and reload the file.
-                mFileDateTime = tmpFileInfo.LastWriteTime.Ticks
+                mFileDateTime = My.Computer.FileSystem.GetFileInfo(sFile).LastWriteTime.Ticks
             End If
         Else
             SaveFile = False

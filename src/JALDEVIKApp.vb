@@ -150,10 +150,8 @@ Imports ATVDataServer
     Function CreateAppObjectForConsole(ByVal EDRfile As String, ByVal BlockName As String, ByVal AppName As String, ByRef ConsoleMode As Short, ByRef AspenApp As Object, Optional ByVal VaporizerType As String = "") As Object
         Dim appObject As ATVApp
         Dim dlArgs As ATVList
-        Dim sKey As String
         Dim sBlockName As String
-        sKey = EDRfile
-        appObject = CreateAppObject(sKey, AppName)
+        appObject = CreateAppObject(EDRfile, AppName)
         If appObject Is Nothing Then Exit Function
 
         'Create ATVList object just for CreateAppObjectForConsole()
@@ -430,10 +428,9 @@ ExitHere:
 
     Function GetListCollection(ByVal ListName As String, ByRef Items As Object, ByRef Indeces As Object) As Integer
         'Return the List Count
-        Dim bGetList As Boolean = GetService.GetListCollection(ListName, Items, Indeces)
         ' When the service reports failure, Items and Indeces are returned as the service left
         ' them.
-        If bGetList = False Then
+        If GetService.GetListCollection(ListName, Items, Indeces) = False Then
             GetListCollection = 0
         Else
             GetListCollection = Items.Count
@@ -446,30 +443,28 @@ ExitHere:
 
     Function GetFilePath(ByVal nFileID As Integer) As String
         Dim tmpPath As String
-        Dim tmpPathOnly As String
 
         tmpPath = String.Empty
-        tmpPathOnly = mAppPath
 
         Select Case nFileID
             Case FileID.XeqPath
                 ' Drops the last character of the application path, which is expected to be
                 ' the trailing separator. Left throws if the path is empty.
-                tmpPath = Left(tmpPathOnly, Len(tmpPathOnly) - 1)
+                tmpPath = Left(mAppPath, Len(mAppPath) - 1)
             Case FileID.XeqFile
-                tmpPath = tmpPathOnly & "XEQ"
+                tmpPath = mAppPath & "XEQ"
             Case FileID.HelpFile
-                tmpPath = tmpPathOnly & "HELP"
+                tmpPath = mAppPath & "HELP"
             Case FileID.StaticListFile
-                tmpPath = tmpPathOnly & "DAT\MDB\STATICLIST.MDB"
+                tmpPath = mAppPath & "DAT\MDB\STATICLIST.MDB"
             Case FileID.UOMFile
-                tmpPath = tmpPathOnly & "DAT\MDB\UOM.MDB"
+                tmpPath = mAppPath & "DAT\MDB\UOM.MDB"
         End Select
 
         ' Only IDs above 9 are checked on disk; a missing file yields "". Unlisted IDs always
         ' yield "".
         If tmpPath <> "" And nFileID > 9 Then
-            If Dir((tmpPath)) = "" Then tmpPath = ""
+            If Dir(tmpPath) = "" Then tmpPath = ""
         End If
 
         GetFilePath = tmpPath
@@ -556,10 +551,8 @@ ExitHere:
 
     Function ImportPFS(ByVal EDRfile As String, ByVal BlockName As String, ByVal AppName As String, ByRef AspenApp As Object, Optional ByVal VaporizerType As String = "") As Boolean
         Dim appObject As ATVApp
-        Dim sKey As String
         Dim sBlockName As String
-        sKey = EDRfile
-        appObject = CreateAppObject(sKey, AppName)
+        appObject = CreateAppObject(EDRfile, AppName)
         ' Same flow as CreateAppObjectForConsole, but a missing application object gives False
         ' instead of failing.
         If appObject Is Nothing Then
