@@ -130,7 +130,7 @@ Imports AspenTech.AspenPlus.Happ
         If AppName <> "" Then
             app = GetApp(AppName)
             If app Is Nothing Then
-                Return 1001
+                Return ErrorCodeEnum.jaldevikErrNoSuchAppObject
             End If
 
             Return app.Run()
@@ -484,7 +484,6 @@ Imports AspenTech.AspenPlus.Happ
     Friend Function UnlockFile() As Boolean
         ' Unlock the file if no browser is up.
         Dim Application As Object
-        Dim anyBrowser As Boolean
 
         Try
             UnlockFile = True
